@@ -34,7 +34,7 @@ Public Class MainForm
             ReOpen()
         End If
     End Sub
-    Public Sub ReOpen()
+    Public Sub ReOpen(Optional ByVal sender As Object = Nothing, Optional ByVal e As EventArgs = Nothing)
         Dim proc As System.Diagnostics.Process
         Try
             '対象のプロセスを起動する
