@@ -38,18 +38,16 @@ Public Class MainForm
         Dim proc As System.Diagnostics.Process
         Try
             '対象のプロセスを起動する
-            Process.Start(AppName & "." & AppExtension)
+            proc = Process.Start(AppName & "." & AppExtension)
         Catch ex As Exception
             ' A failed start ends the whole watchdog with no retry.
             MsgBox(AppName & "が見つかりませんでした。" & vbCrLf & "ソフトを終了します。")
             End
         End Try
-        ''指定された名前と一致するプロセスを取得する
-        For Each proc In System.Diagnostics.Process.GetProcessesByName(AppName)
-            AddHandler proc.Exited, AddressOf ReOpen  'Exitedイベントの追加
-            ' Hook the newly started process so its exit triggers another restart.
-            proc.EnableRaisingEvents = True                'Exitedイベントを使えるようにする
-        Next
+        ' Hook the newly started process alone so its exit triggers another restart;
+        ' copies that are already running keep the one handler they have.
+        AddHandler proc.Exited, AddressOf ReOpen  'Exitedイベントの追加
+        proc.EnableRaisingEvents = True                'Exitedイベントを使えるようにする
     End Sub
     Public Sub GetIniFile()
         On Error Resume Next

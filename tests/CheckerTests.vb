@@ -66,6 +66,18 @@ Public Class CheckerTests
     End Sub
 
     <Fact>
+    Public Sub StartsOneCopyForEachOfTwoRunningCopiesThatExits()
+        Dim mine As Process() = {Process.Start(Path.Combine(Folder, "Notepad.exe")), Process.Start(Path.Combine(Folder, "Notepad.exe"))}
+        StartChecker("Notepad.exe")
+        Assert.False(WaitFor(Function() Notepads().Length > 2, 3))
+        For Each copy As Process In mine
+            copy.Kill()
+            Assert.True(WaitFor(Function() Notepads().Length = 2 AndAlso Not Notepads().Contains(copy.Id)))
+        Next
+        Assert.False(WaitFor(Function() Notepads().Length > 2, 3))
+    End Sub
+
+    <Fact>
     Public Sub StartsTargetAgainEachTimeItExits()
         StartChecker("Notepad.exe")
         Dim gone As Integer = 0
