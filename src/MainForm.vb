@@ -53,14 +53,14 @@ Public Class MainForm
         On Error Resume Next
         '対象のプロセス名を入れる
         Dim filename As String = My.Application.Info.DirectoryPath & "\" & "App.INI"
-        Dim test As String = ""
+        Dim firstField As String = ""
         FileOpen(1, My.Application.Info.DirectoryPath & "\" & "ApplicationChecker.ini", OpenMode.Input)
-        Input(1, test)
+        Input(1, firstField)
         FileClose(1)
         ' The first field is split at its first dot: "Notepad.exe" gives AppName "Notepad" and
         ' extension "exe". Only three extension characters are kept.
-        AppName = Mid(test, 1, InStr(test, ".") - 1)
-        AppExtension = Mid(test, InStr(test, ".") + 1, 3)
+        AppName = Mid(firstField, 1, InStr(firstField, ".") - 1)
+        AppExtension = Mid(firstField, InStr(firstField, ".") + 1, 3)
     End Sub
 
  
